@@ -119,6 +119,7 @@ Public Class Template
     Public TemplateID As Integer 'ID
     Public ReloadTime As Integer = 200 '缓存的时间
     Private TmName As String '私有模型名称
+    Private TmPage As String
     Private Cache As New AppCache
     Public WriteOnly Property PageName() As String
         Set(ByVal value As String)
@@ -126,6 +127,7 @@ Public Class Template
         End Set
     End Property
     Public Sub OpenFile(ByVal PageTName As String)
+        TmPage = PageTName
         Cache.Name = "Template_" & PageTName & "_" & TemplateID
         ' Cache.Name lower-cases the key, so page names that differ only in case share one entry.
         Cache.Reloadtime = ReloadTime
@@ -181,7 +183,7 @@ Public Class Template
         ' Only the old section between its tags is swapped. The full content is returned and
         ' TemplateContent itself is left unchanged.
         StrTmp = Replace(TemplateContent, "[" & TempName & "]" & StrTmp & "[/" & TempName & "]", "[" & TempName & "]" & vbNewLine & SaveReplace(FileContent) & vbNewLine & "[/" & TempName & "]")
-        Cache.DelCache("Template")
+        Cache.DelCache(LCase("Template_" & TmPage & "_" & TemplateID))
         Return StrTmp
     End Function
     Private Function GetStr(ByVal TempName As String) As String

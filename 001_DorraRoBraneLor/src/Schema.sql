@@ -1,0 +1,1 @@
+CREATE TABLE Template (TemplateID INTEGER PRIMARY KEY, TemplateContent TEXT);
