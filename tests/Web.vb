@@ -71,12 +71,11 @@ Public Class Web
     End Property
 
     ' Inside a request: makes the database file at a virtual path anew from a schema that the build
-    ' copies to bin (or none), then runs the further statements.
+    ' copies to bin (with no schema, keeps the file), then runs the further statements.
     Public Shared Sub Database(ByVal VirtualPath As String, ByVal Schema As String, ParamArray ByVal SQL() As String)
         Dim Name = HttpContext.Current.Server.MapPath(VirtualPath)
         Directory.CreateDirectory(Path.GetDirectoryName(Name))
-        File.Delete(Name)
-        If Schema IsNot Nothing Then SQL = SQL.Prepend(File.ReadAllText(Path.Combine(HttpRuntime.BinDirectory, Schema))).ToArray()
+        If Schema IsNot Nothing Then File.Delete(Name) : SQL = SQL.Prepend(File.ReadAllText(Path.Combine(HttpRuntime.BinDirectory, Schema))).ToArray()
         Using Connection As New SqliteConnection("Data Source=" & Name)
             Connection.Open()
             For Each Statement In SQL
