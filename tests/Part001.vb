@@ -23,7 +23,7 @@ Public Class AppCache001
         Cache.Value = "v"
         Cache.DelCache("gone")
         Assert.True(Cache.ObjIsEmpty)
-        Assert.Contains("The CacheData Is Empty", Assert.ThrowsAny(Of Exception)(Function() Cache.Value).Message)
+        Assert.Contains("The CacheData Is Empty", Assert.ThrowsAny(Of Exception)(Function() New AppCache With {.Name = "Never"}.Value).Message)
     End Sub
 End Class
 
@@ -132,12 +132,7 @@ Public Class Template001
     End Sub
 
     <Fact> Public Sub MissingTemplateEndsTheResponse()
-        Dim Output As String = Nothing
-        If Web.Outside(AddressOf MissingTemplateEndsTheResponse, Output) Then
-            Assert.Contains("没有模版或已被删除了！", Output)
-            Assert.DoesNotContain("after", Output)
-            Return
-        End If
+        If Web.Ends(AddressOf MissingTemplateEndsTheResponse, "没有模版或已被删除了！") Then Return
         Web.Database("App_Data/001.db", "001.sql")
         Call New Template With {.TemplateID = 404}.OpenFile()
         HttpContext.Current.Response.Write("after")

@@ -49,12 +49,7 @@ Public Class VBPage002
     End Sub
 
     <Fact> Public Sub MissingDatabaseEndsTheResponse()
-        Dim Output As String = Nothing
-        If Web.Outside(AddressOf MissingDatabaseEndsTheResponse, Output, Web.Prefix) Then
-            Assert.Contains("数据库连接出错", Output)
-            Assert.DoesNotContain("after", Output)
-            Return
-        End If
+        If Web.Ends(AddressOf MissingDatabaseEndsTheResponse, "数据库连接出错", Web.Prefix) Then Return
         Dim Pages As New VBPage("Missing/")
         HttpContext.Current.Response.Write("after")
     End Sub

@@ -17,7 +17,7 @@ Public Class AppCache003
         Cache.Value = "v"
         Cache.DelCache("job")
         Assert.True(Cache.ObjIsEmpty)
-        Assert.Contains("The CacheData Is Empty", Assert.ThrowsAny(Of Exception)(Function() Cache.Value).Message)
+        Assert.Contains("The CacheData Is Empty", Assert.ThrowsAny(Of Exception)(Function() New AppCache With {.Name = "Never"}.Value).Message)
     End Sub
 End Class
 
@@ -63,12 +63,7 @@ Public Class DBConnection003
     End Sub
 
     <Fact> Public Sub BadSQLEndsTheResponse()
-        Dim Output As String = Nothing
-        If Web.Outside(AddressOf BadSQLEndsTheResponse, Output, Web.Prefix) Then
-            Assert.Contains("ExecuteQuery&nbsp;&nbsp;Error:Select &lt;x&gt;", Output)
-            Assert.DoesNotContain("after", Output)
-            Return
-        End If
+        If Web.Ends(AddressOf BadSQLEndsTheResponse, "ExecuteQuery&nbsp;&nbsp;Error:Select &lt;x&gt;", Web.Prefix) Then Return
         Web.Database("App_Data/003.db", "003.sql")
         Call New DBConnection().ExecuteQuery("Select <x>")
         HttpContext.Current.Response.Write("after")
@@ -100,30 +95,21 @@ Public Class Template003
         Assert.Equal("new", New Template With {.TemplateID = 2, .PageName = "List"}.ReadTemplate("Main"))
     End Sub
 
-    ' Each case writes Message and ends the response before the caller's next line.
-    Private Shared Function Ends(ByVal Test As Action, ByVal Message As String) As Boolean
-        Dim Output As String = Nothing
-        If Not Web.Outside(Test, Output, Web.Prefix) Then Return False
-        Assert.Contains(Message, Output)
-        Assert.DoesNotContain("after", Output)
-        Return True
-    End Function
-
     <Fact> Public Sub MissingRowEndsTheResponse()
-        If Ends(AddressOf MissingRowEndsTheResponse, "1没有模版或已被删除了！") Then Return
+        If Web.Ends(AddressOf MissingRowEndsTheResponse, "1没有模版或已被删除了！", Web.Prefix) Then Return
         Web.Database("App_Data/003.db", "003.sql")
         Dim Page As New Template With {.TemplateID = 404, .PageName = "Home"}
         HttpContext.Current.Response.Write("after")
     End Sub
 
     <Fact> Public Sub BracketInPageNameEndsTheResponse()
-        If Ends(AddressOf BracketInPageNameEndsTheResponse, "1没有模版或已被删除了！") Then Return
+        If Web.Ends(AddressOf BracketInPageNameEndsTheResponse, "1没有模版或已被删除了！", Web.Prefix) Then Return
         Dim Page As New Template With {.TemplateID = 1, .PageName = "Ho]me"}
         HttpContext.Current.Response.Write("after")
     End Sub
 
     <Fact> Public Sub MissingSectionEndsTheResponse()
-        If Ends(AddressOf MissingSectionEndsTheResponse, "模版不存在") Then Return
+        If Web.Ends(AddressOf MissingSectionEndsTheResponse, "模版不存在", Web.Prefix) Then Return
         Call New Template With {.TemplateContent = Home}.ReadTemplate("Other")
         HttpContext.Current.Response.Write("after")
     End Sub

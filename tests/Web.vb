@@ -46,6 +46,16 @@ Public Class Web
         Return True
     End Function
 
+    ' Outside a request: runs Test inside one and checks that the response wrote Message and ended
+    ' before Test's next line, which writes "after". Inside: returns False.
+    Public Shared Function Ends(ByVal Test As Action, ByVal Message As String, Optional ByVal ConnectionString As String = Whole) As Boolean
+        Dim Output As String = Nothing
+        If Not Outside(Test, Output, ConnectionString) Then Return False
+        Xunit.Assert.Contains(Message, Output)
+        Xunit.Assert.DoesNotContain("after", Output)
+        Return True
+    End Function
+
     Public Function Run(ByVal TypeName As String, ByVal MethodName As String, ByRef Failure As String) As String
         Dim Writer As New StringWriter
         Dim Request As New Request(Writer, "Type=" & HttpUtility.UrlEncode(TypeName) & "&Method=" & MethodName)
