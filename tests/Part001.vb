@@ -4,26 +4,27 @@ Imports DorraRo.BraneLor
 Imports Xunit
 
 Public Class AppCache001
-    <Fact> Public Sub ValueLivesForReloadtime()
-        If Web.Outside(AddressOf ValueLivesForReloadtime) Then Return
-        Dim Cache As New AppCache With {.Name = "Job", .Reloadtime = 1 / 60}
+    ' The jobs of an AppCache that Make gives: 001's and 003's classes are alike.
+    Public Shared Sub Jobs(ByVal Make As Func(Of String, Object))
+        Dim Cache = Make("Job")
+        Cache.Reloadtime = 1 / 60
         Cache.Value = "v"
         Assert.Equal("v", Cache.Value)
         Assert.False(Cache.ObjIsEmpty)
         Thread.Sleep(1100)
         Assert.True(Cache.ObjIsEmpty)
+        Cache.Value = "v"
+        Cache.MakeEmpty("job")
+        Assert.True(Cache.ObjIsEmpty)
+        Cache.Value = "v"
+        Cache.DelCache("job")
+        Assert.True(Cache.ObjIsEmpty)
+        Assert.Contains("The CacheData Is Empty", Assert.ThrowsAny(Of Exception)(Function() Make("Never").Value).Message)
     End Sub
 
-    <Fact> Public Sub MakeEmptyDelCacheAndUnsetNames()
-        If Web.Outside(AddressOf MakeEmptyDelCacheAndUnsetNames) Then Return
-        Dim Cache As New AppCache With {.Name = "Gone"}
-        Cache.Value = "v"
-        Cache.MakeEmpty("gone")
-        Assert.True(Cache.ObjIsEmpty)
-        Cache.Value = "v"
-        Cache.DelCache("gone")
-        Assert.True(Cache.ObjIsEmpty)
-        Assert.Contains("The CacheData Is Empty", Assert.ThrowsAny(Of Exception)(Function() New AppCache With {.Name = "Never"}.Value).Message)
+    <Fact> Public Sub ValueLivesForReloadtime()
+        If Web.Outside(AddressOf ValueLivesForReloadtime) Then Return
+        Jobs(Function(Name) New AppCache With {.Name = Name})
     End Sub
 End Class
 

@@ -5,19 +5,7 @@ Imports Xunit
 Public Class AppCache003
     <Fact> Public Sub ValueLivesForReloadtime()
         If Web.Outside(AddressOf ValueLivesForReloadtime, Nothing, Web.Prefix) Then Return
-        Dim Cache As New AppCache With {.Name = "Job", .Reloadtime = 1 / 60}
-        Cache.Value = "v"
-        Assert.Equal("v", Cache.Value)
-        Assert.False(Cache.ObjIsEmpty)
-        Threading.Thread.Sleep(1100)
-        Assert.True(Cache.ObjIsEmpty)
-        Cache.Value = "v"
-        Cache.MakeEmpty("job")
-        Assert.True(Cache.ObjIsEmpty)
-        Cache.Value = "v"
-        Cache.DelCache("job")
-        Assert.True(Cache.ObjIsEmpty)
-        Assert.Contains("The CacheData Is Empty", Assert.ThrowsAny(Of Exception)(Function() New AppCache With {.Name = "Never"}.Value).Message)
+        AppCache001.Jobs(Function(Name) New AppCache With {.Name = Name})
     End Sub
 End Class
 
