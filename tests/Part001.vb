@@ -36,15 +36,17 @@ Public Class VBCache001
         Assert.Equal("v", Cache.Value)
         Assert.False(Cache.IsEmpty)
         Assert.True(New VBCache With {.Name = "Never"}.IsEmpty)
+        Dim Table As New VBCache With {.Name = "Table", .ReloadTimeType = "s", .Reloadtime = 1, .Value = New Data.DataTable}
+        Assert.False(Table.IsEmpty)
         Thread.Sleep(1100)
         Assert.True(Cache.IsEmpty)
     End Sub
 
-    <Fact> Public Sub DelCacheTakesTheFullKey()
-        If Web.Outside(AddressOf DelCacheTakesTheFullKey) Then Return
+    <Fact> Public Sub DelCacheTakesTheName()
+        If Web.Outside(AddressOf DelCacheTakesTheName) Then Return
         Dim Cache As New VBCache With {.Name = "Del"}
         Cache.Value = "v"
-        Cache.DelCache("WYD_del")
+        Cache.DelCache("Del")
         Assert.True(Cache.IsEmpty)
     End Sub
 End Class
@@ -65,6 +67,7 @@ Public Class TextClass001
         Assert.False(TextClass.IsNumeric(""))
         Assert.False(TextClass.IsNumeric("0"))
         Assert.False(TextClass.IsNumeric("1a"))
+        Assert.False(TextClass.IsNumeric("12345678901"))
     End Sub
 
     <Fact> Public Sub BadWordsAndEncoding()
@@ -82,6 +85,7 @@ Public Class TextClass001
         Assert.Equal("see <a target=_blank href=http://a.com/p>http://a.com/p</a> now", TextClass.UBB("see http://a.com/p now", False))
         Assert.Contains("<TD class=#F4F1CA width=""100%"">q</td>", TextClass.UBB("[QUOTE]q[/QUOTE]", False))
         Assert.Equal("<I>&#106avascript</I>:x", TextClass.UBB("javascript:x", False))
+        Assert.Equal("<font color=red <I>&#111nfocus</I>=x>t</font>", TextClass.UBB("[color=red onfocus=x]t[/color]", False))
         Assert.Equal("[FLASH]f.swf[/FLASH]", TextClass.UBB("[FLASH]f.swf[/FLASH]", False))
         Assert.Contains("<PARAM NAME=movie VALUE=""f.swf"">", TextClass.UBB("[FLASH]f.swf[/FLASH]", True))
     End Sub

@@ -37,7 +37,7 @@ Public Class DBConnection003
         Db.ParametersAdd("ID", 3) = "3"
         Db.ParametersAdd("Home", 202) = "three"
         Assert.Equal(1, Db.ParametersExecute())
-        Assert.Equal(0, Db.ParametersExecute())
+        Assert.ThrowsAny(Of Exception)(Function() Db.ParametersExecute())
         Db.ParametersSQL = "Select Home From Template Where ID = ?"
         Db.ParametersAdd("ID", 3) = "3"
         Reader = Db.ParametersQuery()

@@ -69,8 +69,10 @@ Public Class Web
         Dim Test = Type.GetType(Context.Request("Type")).GetMethod(Context.Request("Method"))
         Try
             Test.Invoke(Activator.CreateInstance(Test.DeclaringType), Nothing)
-        Catch Ex As TargetInvocationException When Not TypeOf Ex.InnerException Is ThreadAbortException
-            CType(CType(Context, IServiceProvider).GetService(GetType(HttpWorkerRequest)), Request).Failure = Ex.InnerException.ToString()
+        Catch Ex As Exception
+            ' Mono hands some exceptions, an OverflowException among them, on unwrapped.
+            Dim Inner = If(TypeOf Ex Is TargetInvocationException, Ex.InnerException, Ex)
+            If Not TypeOf Inner Is ThreadAbortException Then CType(CType(Context, IServiceProvider).GetService(GetType(HttpWorkerRequest)), Request).Failure = Inner.ToString()
         End Try
     End Sub
 

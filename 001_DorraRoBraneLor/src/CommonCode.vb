@@ -40,7 +40,7 @@ Public Class TextClass
 		Return Str
 	End Function
 	Public Shared Function IsNumeric(ByVal Str As String) As Boolean
-		Dim C As Char, OK As Boolean
+		Dim C As Char, OK As Boolean, N As Integer
 		OK = True
 		If Str = "" Then
 			OK = False
@@ -48,7 +48,7 @@ Public Class TextClass
 			For Each c In Str
 				If Not Char.IsNumber(c) Then OK = False : Exit For
 			Next c
-			If OK = True Then If Int32.Parse(Str) = 0 Then OK = False
+			If OK = True Then If Not Int32.TryParse(Str, N) OrElse N = 0 Then OK = False
 		End If
 		IsNumeric = OK
 	End Function
@@ -61,7 +61,7 @@ Public Class TextClass
 		Dim ArrErrWord() As String, F As Integer
 		If Not (IsDBNull(BadWords) Or BadWords = "") Then
 			If InStr(badWords, "|") = 0 Then
-				fString = Replace(fString, badWords, Strings("*", Len(badWords)))
+				fString = Replace(fString, badWords, Strings("*", Len(badWords)), 1, , vbTextCompare)
 			Else
 				ArrErrWord = Split(BadWords, "|")
 				For F = 0 To UBound(ArrErrWord)
@@ -121,7 +121,7 @@ Public Class TextClass
 		UBB = RegTemp.Replace(UBB, "<I>&#118bscript:</I>")
 		RegTemp.Pattern = "(vbs:)"
 		UBB = RegTemp.Replace(UBB, "<I>&#118bs:</I>")
-		RegTemp.Pattern = "(on(mouse|exit|error|click|key))"
+		RegTemp.Pattern = "(on(mouse|exit|error|click|key|(?<=\bon)\w+(?=\s*=)))"
 		UBB = RegTemp.Replace(UBB, "<I>&#111n$2</I>")
 
 		'=======================================

@@ -21,7 +21,7 @@ Public Class Template
                 TemplateContent = dr(0)
                 app.Value = dr(0)
             Else
-                ShowMsg("没有模版或已被删除了！<br><A HREF=Cookies.asp?TempID=0>请点这里更新你的Cookies</A>") : StopWrite()
+                ShowMsg("没有模版或已被删除了！<br><A HREF=Cookies.asp?TempID=0>请点这里更新你的Cookies</A>") : dc.Dispose() : StopWrite()
             End If
             dc.Dispose()
         End If

@@ -46,13 +46,13 @@ Private Sub SetCache(ByVal NewValue)
     ' 此语句中 TDate 是一绝对的时间，若是一段时间,可以修改为TimeSpan.FromDays(7)这种形式 
 End Sub 
 Public Function IsEmpty() As Boolean 
-    If HttpContext.Current.Cache(Cachename & "_" & LocalCacheName) = Nothing Then 
+    If HttpContext.Current.Cache(Cachename & "_" & LocalCacheName) Is Nothing Then 
         IsEmpty = True 
     Else 
         IsEmpty = False 
     End If 
 End Function 
 Public Sub DelCache(ByVal TName As String) 
-    System.Web.HttpContext.Current.Cache.Remove(TName) 
+    System.Web.HttpContext.Current.Cache.Remove(CacheName & "_" & LCase(TName)) 
 End Sub 
 End Class 

@@ -161,8 +161,8 @@ Public Class DBConnection
            Try
                Return Cmd2.ExecuteNonQuery()
            Catch
-               ' A failure returns 0, the same value as zero affected rows.
-               Return 0
+               ' The error goes to the caller, as in ParametersQuery.
+               Throw
            End Try
        End Function
 
