@@ -36,7 +36,7 @@ Public Class VBCache001
         Assert.Equal("v", Cache.Value)
         Assert.False(Cache.IsEmpty)
         Assert.True(New VBCache With {.Name = "Never"}.IsEmpty)
-        Dim Table As New VBCache With {.Name = "Table", .ReloadTimeType = "s", .Reloadtime = 1, .Value = New Data.DataTable}
+        Dim Table As New VBCache With {.Name = "Table", .Value = New Data.DataTable}
         Assert.False(Table.IsEmpty)
         Thread.Sleep(1100)
         Assert.True(Cache.IsEmpty)
