@@ -242,13 +242,13 @@ Public Class RegExp
 		Return (System.Text.RegularExpressions.Regex.Replace(Str, _Pattern, Reps, RegOptions))
 	End Function
 	Private Function GetSelectRegOption() As System.Text.RegularExpressions.RegexOptions
-		Dim SelectRegOpion As System.Text.RegularExpressions.RegexOptions
+		Dim SelectRegOption As System.Text.RegularExpressions.RegexOptions
 		If _IgnoreCase Then
-			SelectRegOpion = System.Text.RegularExpressions.RegexOptions.IgnoreCase
+			SelectRegOption = System.Text.RegularExpressions.RegexOptions.IgnoreCase
 		End If
 		If _Global Then
-			SelectRegOpion = System.Text.RegularExpressions.RegexOptions.Multiline Or SelectRegOpion
+			SelectRegOption = System.Text.RegularExpressions.RegexOptions.Multiline Or SelectRegOption
 		End If
-		Return (SelectRegOpion)
+		Return (SelectRegOption)
 	End Function
 End Class

@@ -11,9 +11,7 @@ Public Class DBConnection
     Private Ds As DataSet
     Public SQLText As String
     Public Sub New()
-        Dim Str As String
-        str = ConfigurationSettings.AppSettings("ConnectionString")
-        Conn = New OleDbConnection(Str)
+        Conn = New OleDbConnection(ConfigurationSettings.AppSettings("ConnectionString"))
         Conn.Open()
     End Sub
     Public Sub ExecuteUpdate(ByVal SQL As String)

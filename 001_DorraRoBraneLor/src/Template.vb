@@ -38,11 +38,11 @@ Public Class Template
         Start = InStr(TemplateContent, StartStr)
         ' Searching from just past the start marker finds the first end marker after it, not one
         ' that appears earlier.
-        Dim cont: cont = InStr(start + Len(StartStr), TemplateContent, EndStr)
+        Dim EndPos = InStr(Start + Len(StartStr), TemplateContent, EndStr)
         On Error GoTo Err
-        ' Example: content "[a]xy[/a]" gives Start 1 and cont 6, so the length is 6-1-3 = 2 and
+        ' Example: content "[a]xy[/a]" gives Start 1 and EndPos 6, so the length is 6-1-3 = 2 and
         ' the result is "xy", with both markers left out.
-        GetStr = Mid(TemplateContent, Start + Len(StartStr), cont - start - Len(StartStr))
+        GetStr = Mid(TemplateContent, Start + Len(StartStr), EndPos - Start - Len(StartStr))
         Exit Function
 Err:
         ShowMsg("在处理[" & TempName & "]模版时出错") : StopWrite()
@@ -89,8 +89,7 @@ Err:
     End Sub
     Function TemplateExecute() As String
         Dim i As Integer
-        Dim Res(-1) As Repl
-        Res = Arr.ToArray(GetType(Repl))
+        Dim Res() As Repl = Arr.ToArray(GetType(Repl))
         Dim ts As String
         ' This reads TemplateContent, so OpenFile must have run first.
         ts = ReadTemplate(TmName)
