@@ -191,7 +191,7 @@ Public Class VBPage
         If Not IsNumeric([Str]) Then
             CheckNum = iStartNum
         Else
-            CheckNum = CInt([Str])
+            CheckNum = [Str]
         End If
         If iEndNum > -1 Then
             If CheckNum < iStartNum Then CheckNum = iStartNum
