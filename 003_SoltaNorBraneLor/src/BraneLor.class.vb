@@ -187,16 +187,16 @@ Public Class Template
         Return StrTmp
     End Function
     Private Function GetStr(ByVal TempName As String) As String
-        Dim Str1, Str2
-        Str1 = "[" & TempName & "]"
-        Str2 = "[/" & TempName & "]"
-        Dim StartPos = InStr(TemplateContent, Str1)
+        Dim StartStr, EndStr
+        StartStr = "[" & TempName & "]"
+        EndStr = "[/" & TempName & "]"
+        Dim StartPos = InStr(TemplateContent, StartStr)
         ' The search for the closing tag starts after the opening tag. If the closing tag only
         ' appears earlier, EndPos is 0, the length is negative and Mid throws.
-        Dim EndPos = InStr(StartPos + Len(Str1), TemplateContent, Str2)
+        Dim EndPos = InStr(StartPos + Len(StartStr), TemplateContent, EndStr)
         Dim Str
         Try
-            Str = Mid(TemplateContent, StartPos + Len(Str1), EndPos - StartPos - Len(Str1))
+            Str = Mid(TemplateContent, StartPos + Len(StartStr), EndPos - StartPos - Len(StartStr))
         Catch
             Call ShowMsg("在处理[" & TempName & "]模版时出错")
             StopWrite()
@@ -204,11 +204,7 @@ Public Class Template
         Return Str
     End Function
     Private Function IsFound(ByVal TempName As String) As Boolean
-        Dim B = False
-        If InStr(TemplateContent, "[" & TempName & "]") > 0 And InStr(TemplateContent, "[/" & TempName & "]") > 0 Then
-            B = True
-        End If
-        Return B
+        Return InStr(TemplateContent, "[" & TempName & "]") > 0 And InStr(TemplateContent, "[/" & TempName & "]") > 0
     End Function
     Private Function WriteReplace(ByVal Str As String) As String
         Str = Replace(Str, "{LFG}", "[")

@@ -158,12 +158,7 @@ Public Class DBConnection
        End Property
 
        Function ParametersExecute() As Integer
-           Try
-               Return Cmd2.ExecuteNonQuery()
-           Catch
-               ' The error goes to the caller, as in ParametersQuery.
-               Throw
-           End Try
+           Return Cmd2.ExecuteNonQuery()
        End Function
 
        Function ParametersQuery() As System.Data.OleDb.OleDbDataReader
