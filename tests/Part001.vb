@@ -106,6 +106,8 @@ Public Class DBConnection001
         Assert.Equal("two", Reader(0))
         Assert.False(Reader.Read())
         Reader.Close()
+        ' 3 and 202 are OleDbType.Integer and VarWChar: outside the part that type is seen twice, so
+        ' it is passed as its number.
         Db.ParametersSQL = "Insert Into Template Values (?, ?)"
         Db.ParametersAdd("ID", 3) = "3"
         Db.ParametersAdd("Content", 202) = "three"
